@@ -57,7 +57,7 @@ Module OpenCloseApps
             filename = Application.StartupPath & "\" & filename
         End If
         filename = Path.GetFullPath(filename)
-        filename = filename.Replace("/", "\")
+        filename = PlatformAdjustedFileName(filename, "")
         Return filename
     End Function
 
@@ -100,15 +100,20 @@ Module OpenCloseApps
         For i As Integer = 0 To LL.Length - 1
             ' skip current
             If LL(i).Id = Process.GetCurrentProcess.Id Then Continue For
-            For Each kvp As KeyValuePair(Of String, Integer) In OpenedProcessesList
-                ProcessName = Path.GetFileNameWithoutExtension(kvp.Key)
-                If LL(i).ProcessName.ToLower <> ProcessName.ToLower Then Continue For
-                If LL(i).MainModule.FileName.ToLower = kvp.Key.ToLower Then
-                    LL(i).CloseMainWindow()
-                    LL(i).Close()
-                    Exit For
-                End If
-            Next
+            ' Mono reads a process's name only when asked, so a process that has ended
+            ' meanwhile throws; it is skipped.
+            Try
+                For Each kvp As KeyValuePair(Of String, Integer) In OpenedProcessesList
+                    ProcessName = Path.GetFileNameWithoutExtension(kvp.Key)
+                    If LL(i).ProcessName.ToLower <> ProcessName.ToLower Then Continue For
+                    If LL(i).MainModule.FileName.ToLower = kvp.Key.ToLower Then
+                        LL(i).CloseMainWindow()
+                        LL(i).Close()
+                        Exit For
+                    End If
+                Next
+            Catch
+            End Try
         Next
 
         ' ----------------------------------------------------------
@@ -119,21 +124,25 @@ Module OpenCloseApps
         For i As Integer = 0 To LL.Length - 1
             ' skip current
             If LL(i).Id = Process.GetCurrentProcess.Id Then Continue For
-            For Each kvp As KeyValuePair(Of String, Integer) In OpenedProcessesList
-                ProcessName = Path.GetFileNameWithoutExtension(kvp.Key)
-                If LL(i).ProcessName.ToLower <> ProcessName.ToLower Then Continue For
-                If Not LL(i).HasExited Then
-                    If LL(i).MainModule.FileName.ToLower = kvp.Key.ToLower Then
-                        If Not LL(i).WaitForExit(1000) Then
-                            Try
-                                LL(i).Kill()
-                            Catch ex As Exception
-                            End Try
+            ' As above, a process that has ended meanwhile is skipped.
+            Try
+                For Each kvp As KeyValuePair(Of String, Integer) In OpenedProcessesList
+                    ProcessName = Path.GetFileNameWithoutExtension(kvp.Key)
+                    If LL(i).ProcessName.ToLower <> ProcessName.ToLower Then Continue For
+                    If Not LL(i).HasExited Then
+                        If LL(i).MainModule.FileName.ToLower = kvp.Key.ToLower Then
+                            If Not LL(i).WaitForExit(1000) Then
+                                Try
+                                    LL(i).Kill()
+                                Catch ex As Exception
+                                End Try
+                            End If
+                            Exit For
                         End If
-                        Exit For
                     End If
-                End If
-            Next
+                Next
+            Catch
+            End Try
         Next
 
     End Sub

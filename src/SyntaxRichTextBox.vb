@@ -790,7 +790,7 @@ Public Class SyntaxRichTextBox
     End Sub
 
     Friend Sub ScrollToLeft()
-        SendMessage_Scroll(Me.Handle, WM_HSCROLL, SB_LEFT, 0)
+        If OperatingSystemIsWindows() Then SendMessage_Scroll(Me.Handle, WM_HSCROLL, SB_LEFT, 0)
     End Sub
 
     Friend Sub GoToNextOccurrence()
@@ -1127,7 +1127,8 @@ Public Class SyntaxRichTextBox
     End Function
 
     Friend Function GetLastSelectedLine() As Integer
-        Return GetLineFromCharIndex(Me.SelectionStart + SelectionLength)
+        ' SelectedText.Length, since Mono counts each line break twice in SelectionLength.
+        Return GetLineFromCharIndex(Me.SelectionStart + SelectedText.Length)
     End Function
 
     Friend Function GetFirstVisibleLine() As Integer
@@ -1429,8 +1430,8 @@ Public Class SyntaxRichTextBox
     End Function
 
     Friend Sub OverwriteMode_Toggle()
-        CaretOverwriteMode = Not CaretOverwriteMode
-        If Not OverwriteMode Then
+        OverwriteMode = Not OverwriteMode
+        If Not OverwriteMode And OperatingSystemIsWindows() Then
             ' CreateCaret makes a hidden caret, hence ShowCaret. A 1-pixel caret as tall as the
             ' zoomed font marks insert mode.
             CreateCaret(Me.Handle, IntPtr.Zero, 1, CInt((Me.Font.Height - 1) * Me.ZoomFactor))
@@ -1439,7 +1440,7 @@ Public Class SyntaxRichTextBox
     End Sub
 
     Friend Sub OverwriteMode_ShowCaret(ByRef rtb As SyntaxRichTextBox)
-        If Me.OverwriteMode Then
+        If Me.OverwriteMode And OperatingSystemIsWindows() Then
             ' A caret 12 pixels wide, scaled by zoom, marks overwrite mode.
             CreateCaret(rtb.Handle, IntPtr.Zero, CInt(12 * rtb.ZoomFactor), CInt((rtb.Font.Height - 1) * rtb.ZoomFactor))
             ShowCaret(rtb.Handle)

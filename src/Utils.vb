@@ -28,6 +28,18 @@ Module Utils
         If OperatingSystemIsWindows Then timeEndPeriod(1)
     End Sub
 
+    Friend Function OperatingSystemIsWindows() As Boolean
+        Return Environment.OSVersion.Platform = PlatformID.Win32NT
+    End Function
+
+    ''' <summary>
+    ''' The name with the extension added and the separators of the running system, e.g.
+    ''' "Sequences\A" and ".seq" give "Sequences/A.seq" outside Windows.
+    ''' </summary>
+    Friend Function PlatformAdjustedFileName(ByVal FileName As String, ByVal Extension As String) As String
+        Return (FileName & Extension).Replace("\"c, Path.DirectorySeparatorChar).Replace("/"c, Path.DirectorySeparatorChar)
+    End Function
+
 #End Region
 
 #Region " Check place of cursor "
@@ -179,7 +191,7 @@ Module Utils
             ' This creates the folder if it is missing, so Process.Start always opens an existing
             ' folder.
             My.Computer.FileSystem.CreateDirectory(p)
-            Process.Start(p)
+            ShellOpen(p)
         End If
         Form_Input.Location = FL_save
         Form_Input.Size = FS_save
@@ -205,11 +217,21 @@ Module Utils
         ' if present
         If My.Computer.FileSystem.FileExists(file) Then
             ' open file
-            Process.Start(file)
+            ShellOpen(file)
             Return True
         End If
         Return False
     End Function
+
+    ' Opens a file or folder with the program the system has for it. Mono's shell execute
+    ' does not hand it on to xdg-open, so that is called by name.
+    Private Sub ShellOpen(ByVal file As String)
+        If OperatingSystemIsWindows() Then
+            Process.Start(file)
+        Else
+            Process.Start("xdg-open", """" & PlatformAdjustedFileName(file, "") & """")
+        End If
+    End Sub
 
     Friend Sub LocateHelpFile()
 
