@@ -76,6 +76,7 @@ Public Class Form1
             RTB_Lines = RTB.Lines
             If ProgramCounter < 0 Or ProgramCounter >= RTB_Lines.Length Then ProgramCounter = 0
             ProgramStatus = ProgramStates.Ready
+            ShownProgramCounter = -1
             Flag_ExecutionRunning = True
         Else
             StopExecution()

@@ -54,7 +54,8 @@ Module Module_FillBars
             End If
 
             If .Image Is Nothing OrElse .Image.Width <> .ClientSize.Width OrElse .Image.Height <> .ClientSize.Height Then
-                .Image = New Bitmap(.ClientRectangle.Width, .ClientRectangle.Height, Imaging.PixelFormat.Format24bppRgb)
+                ' 32 bits a pixel, since Mono does not show a 24-bit bitmap in a PictureBox.
+                .Image = New Bitmap(.ClientRectangle.Width, .ClientRectangle.Height, Imaging.PixelFormat.Format32bppRgb)
             End If
         End With
 

@@ -21,12 +21,15 @@ Public Class RunnerTests
                 Assert.True(WaitUntil(Function() Slots.ReadSlot(5) = 1))
                 Pump(0.1)
                 Assert.Equal(0, Slots.ReadSlot(6))
+                ' The fill bar shows line 2 of 5.
+                Dim bar As Bitmap = Form1.pbox_Progress.Image
+                Assert.Equal(Color.Orange.ToArgb, bar.GetPixel(bar.Width * 35 \ 100, 1).ToArgb)
+                Assert.Equal(Color.Cornsilk.ToArgb, bar.GetPixel(bar.Width * 45 \ 100, 1).ToArgb)
                 Assert.True(WaitUntil(Function() Not Form1.chk_Run.Checked))
                 Assert.Equal(2, Slots.ReadSlot(6))
                 Assert.Equal(0, Slots.ReadSlot(7))
                 ' The running line is shown; a new run goes on after the Stop line.
                 Assert.Equal("Slot 7 = 3", Form1.RTB.SelectedText)
-                Assert.NotNull(Form1.pbox_Progress.Image)
                 Form1.chk_Repeat.Checked = True
                 Slots.WriteSlot(5, 0)
                 Assert.True(RunSequence())

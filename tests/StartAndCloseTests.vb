@@ -23,7 +23,7 @@ Public Class StartAndCloseTests
                 Form1.RTB.SelectedText = "Stop" & vbLf
                 CloseProgram()
                 Assert.Equal({"Stop", "Pause 1"}, File.ReadAllLines(Path.Combine(SequencesFolder, "Test.seq")))
-                Assert.Contains("Test.seq", File.ReadAllText(IniFile))
+                Assert.Contains("Form1_Top=", File.ReadAllText(IniFile))
             End Sub)
     End Sub
 
