@@ -42,7 +42,7 @@ Public Class Form1
     Private Sub Timer1_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles Timer1.Tick
         If Flag_ExecutionRunning Then
             ExecProgram()
-            If ProgramCounter <> ShownProgramCounter Then
+            If ProgramCounter <> ShownProgramCounter And ProgramCounter < RTB_Lines.Length Then
                 ShownProgramCounter = ProgramCounter
                 RTB.SelectLineLimitedLength(ProgramCounter)
                 Dim n As Integer = RTB_Lines.Length
