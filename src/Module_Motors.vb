@@ -79,8 +79,9 @@ Module Module_Motors
         Return String.Join(" ", Array.ConvertAll(p, Function(v) v.ToString(GCI)))
     End Function
     Private Function PositionsFromString(ByVal s As String) As Single()
-        If ReplaceMultipleSpacesAndTabAndTrim(s) = "" Then Return New Single() {}
-        Return Array.ConvertAll(ReplaceMultipleSpacesAndTabAndTrim(s).Split(" "c), AddressOf Val_Single)
+        s = ReplaceMultipleSpacesAndTabAndTrim(s)
+        If s = "" Then Return New Single() {}
+        Return Array.ConvertAll(s.Split(" "c), AddressOf Val_Single)
     End Function
 
 End Module
