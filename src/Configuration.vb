@@ -6,7 +6,7 @@ Imports System.IO
 ''' </summary>
 Module Configuration
 
-    ' Empty for the file shipped beside the program.
+    ' Empty, or a file that is gone, for the file shipped beside the program.
     Friend ConfigFileName As String = ""
     Friend Const DefaultConfigFileName As String = "Configuration.txt"
 
@@ -29,7 +29,7 @@ Module Configuration
     ''' </summary>
     Friend Sub LoadConfiguration()
         Dim f As String = ConfigFileName
-        If f = "" Then f = Application.StartupPath & "\" & DefaultConfigFileName
+        If f = "" OrElse Not File.Exists(f) Then f = Application.StartupPath & "\" & DefaultConfigFileName
         Dim kw As New List(Of String)
         Dim pa As New List(Of KeywordParams)
         Dim mo As New List(Of Motor)

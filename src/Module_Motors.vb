@@ -9,14 +9,12 @@ Module Module_Motors
         Friend Slot_Position As Integer
         Friend Angle_Min As Single
         Friend Angle_Max As Single
-        Friend Destination As Single
 
         Friend Function GetPositionFromSlot() As Single
             Return Pribevel.Slots.ReadSlot(Slot_Position)
         End Function
 
         Friend Sub SetDestination(ByVal value As Single)
-            Destination = value
             Pribevel.Slots.WriteSlot(Slot_Destination, value)
         End Sub
     End Class
@@ -48,8 +46,9 @@ Module Module_Motors
 
     Friend Function Motors_GetMaxDistanceToDestination() As Single
         Dim d As Single = 0
+        ' The destination is what the destination slot holds, also for a motor not set here.
         For Each m As Motor In Motors
-            d = Math.Max(d, Math.Abs(m.Destination - m.GetPositionFromSlot))
+            d = Math.Max(d, Math.Abs(Pribevel.Slots.ReadSlot(m.Slot_Destination) - m.GetPositionFromSlot))
         Next
         Return d
     End Function

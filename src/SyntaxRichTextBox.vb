@@ -441,6 +441,9 @@ Public Class SyntaxRichTextBox
                         If InsideQuotes(position, line) = False Then
                             If lineNumber >= 0 Then
                                 Me.Select(lineStart + position, keyword.Length)
+                                ' Mono's replaced text does not keep the colour, so there the text is
+                                ' replaced first.
+                                If Not OperatingSystemIsWindows() AndAlso keyword <> Me.SelectedText Then Me.SelectedText = keyword : Me.Select(lineStart + position, keyword.Length)
                                 Me.SelectionColor = If(UseTextColor, Color_Text, Color_KeywordText)
                                 Me.Select(lineStart + position, keyword.Length)
                                 ' Text is rewritten only when the casing differs, avoiding the
@@ -812,7 +815,7 @@ Public Class SyntaxRichTextBox
 
         ' Search selection in ALL lines
         For i = CurrentLine + 1 To 99999999
-            If i >= RTB_Lines.Length - 1 Then
+            If i >= RTB_Lines.Length Then
                 Beep()
                 i = 0
             End If
@@ -859,7 +862,7 @@ Public Class SyntaxRichTextBox
 
         ' Search selection in ALL lines
         For i = CurrentLine + 1 To 99999999
-            If i >= RTB_Lines.Length - 1 Then
+            If i >= RTB_Lines.Length Then
                 Beep()
                 i = 0
             End If
@@ -1005,7 +1008,8 @@ Public Class SyntaxRichTextBox
             If charSouce = ChrW(9) Then
                 n += 1
             ElseIf charSouce = " " Then
-                Return 9999
+                ' Negative, so that IndentSelectedLines leaves the line as it is.
+                Return -9999
             Else
                 Exit For
             End If
@@ -1042,7 +1046,8 @@ Public Class SyntaxRichTextBox
     Friend Sub ExecPaste()
         Dim SelectionStart As Integer
         Dim SelectionEnd As Integer
-        If Clipboard.GetDataObject.GetDataPresent(DataFormats.Text) Then
+        ' Mono's GetDataObject gives Nothing for an empty clipboard, so there ContainsText is asked.
+        If If(OperatingSystemIsWindows(), Clipboard.GetDataObject.GetDataPresent(DataFormats.Text), Clipboard.ContainsText) Then
             PaintEventEnabled = False : Me.Enabled = False
             SelectionStart = GetLineFromCharIndex(Me.SelectionStart)
             ' The local SelectionStart holds a line number and shadows the property. After the
@@ -1304,6 +1309,7 @@ Public Class SyntaxRichTextBox
         UndoBit = UndoBuffer(Undo_Index - 1)
         ' The whole RTF is restored, colours included, so no recolouring is needed.
         Rtf = UndoBit.RTF_Text
+        DropLineBreakAddedByMono()
 
         ' Scroll to first visible line and restore selection start
         Form1.ApplyEditorProps(True)
@@ -1335,6 +1341,7 @@ Public Class SyntaxRichTextBox
         ' Recall the last stored version of the text
         UndoBit = UndoBuffer(Undo_Index)
         Rtf = UndoBit.RTF_Text
+        DropLineBreakAddedByMono()
         Undo_Index += 1
 
         ' Scroll to first visible line and restore selection start
@@ -1351,6 +1358,14 @@ Public Class SyntaxRichTextBox
         Module_RichTextBox.RTB_Lines = Me.Lines
         ShowLinesCount()
         MyBase.OnTextChanged(Nothing)
+    End Sub
+
+    ' Mono's Rtf round trip adds a line break at the end of the text, which is dropped again.
+    Private Sub DropLineBreakAddedByMono()
+        If Not OperatingSystemIsWindows() AndAlso Text.EndsWith(vbLf) Then
+            Me.Select(TextLength - 1, 1)
+            Me.SelectedText = ""
+        End If
     End Sub
 
     ' Get if Undo can be executed

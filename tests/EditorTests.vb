@@ -83,6 +83,12 @@ Public Class EditorTests
                 Type(vbLf & "slot 5 1")
                 Type(vbLf & "sendcommand Say hello")
                 Type(vbLf & "pause 2 ' pause here")
+                ' The recased keyword has the keywords' colour, its number the text's.
+                Form1.RTB.Select(Form1.RTB.GetFirstCharIndexFromLine(6), 5)
+                Assert.Equal(Color.FromArgb(100, 0, 0).ToArgb, Form1.RTB.SelectionColor.ToArgb)
+                Form1.RTB.Select(Form1.RTB.GetFirstCharIndexFromLine(6) + 6, 1)
+                Assert.Equal(Color.FromArgb(0, 0, 220).ToArgb, Form1.RTB.SelectionColor.ToArgb)
+                Form1.RTB.Select(Form1.RTB.TextLength, 0)
                 Type(vbLf)
                 Assert.Equal({"Pause 1", "MoveTo 10 -- 20", "pause x", "Slot 5 = 1", "slot 5 1", "SendCommand Say hello", "Pause 2 ' pause here", ""}, Form1.RTB.Lines)
             End Sub)
@@ -104,14 +110,15 @@ Public Class EditorTests
     <Fact>
     Public Sub TabAndShiftTab_IndentAndUnindentTheSelectedLines()
         Run(Sub()
-                StartProgram("Pause 1" & vbLf & vbTab & "Stop" & vbLf & "Restart")
-                SelectLines(0, 1)
+                StartProgram("Pause 1" & vbLf & vbTab & "Stop" & vbLf & "  Restart" & vbLf & "Restart")
+                SelectLines(0, 2)
+                ' A line that starts with spaces stays as it is.
                 Raise(Form1.RTB, "OnKeyDown", New KeyEventArgs(Keys.Tab))
-                Assert.Equal({vbTab & "Pause 1", vbTab & vbTab & "Stop", "Restart"}, Form1.RTB.Lines)
+                Assert.Equal({vbTab & "Pause 1", vbTab & vbTab & "Stop", "  Restart", "Restart"}, Form1.RTB.Lines)
                 Raise(Form1.RTB, "OnKeyDown", New KeyEventArgs(Keys.Tab Or Keys.Shift))
                 Raise(Form1.RTB, "OnKeyDown", New KeyEventArgs(Keys.Tab Or Keys.Shift))
                 ' A line with no indent left stays as it is.
-                Assert.Equal({"Pause 1", "Stop", "Restart"}, Form1.RTB.Lines)
+                Assert.Equal({"Pause 1", "Stop", "  Restart", "Restart"}, Form1.RTB.Lines)
             End Sub)
     End Sub
 
@@ -124,17 +131,17 @@ Public Class EditorTests
                 Type("0")
                 Assert.True(Form1.chk_Undo.Enabled)
                 Click(Form1.chk_Undo)
-                Assert.Equal("Pause 1", Form1.RTB.Lines(0))
+                Assert.Equal({"Pause 1"}, Form1.RTB.Lines)
                 Assert.True(Form1.chk_Redo.Enabled)
                 Click(Form1.chk_Redo)
-                Assert.Equal("Pause 10", Form1.RTB.Lines(0))
+                Assert.Equal({"Pause 10"}, Form1.RTB.Lines)
             End Sub)
     End Sub
 
     <Fact>
     Public Sub FindNext_AndFindActive_AndHistoryBackForward()
         Run(Sub()
-                StartProgram("Pause 1" & vbLf & "' Pause 5" & vbLf & "Stop" & vbLf & "Pause 2" & vbLf & "Stop")
+                StartProgram("Pause 1" & vbLf & "' Pause 5" & vbLf & "Stop" & vbLf & "Pause 2" & vbLf & "Pause 3")
                 Form1.RTB.Select(0, 5)
                 Click(Form1.chk_GoToNextOccurrence)
                 Assert.Equal(1, Form1.RTB.GetLineFromCharIndex(Form1.RTB.SelectionStart))
@@ -148,6 +155,12 @@ Public Class EditorTests
                 Assert.True(Form1.chk_HistoryForward.Enabled)
                 Click(Form1.chk_HistoryForward)
                 Assert.Equal(3, Form1.RTB.GetLineFromCharIndex(Form1.RTB.SelectionStart))
+                ' Both reach the last line.
+                Click(Form1.chk_GoToNextOccurrence)
+                Assert.Equal(4, Form1.RTB.GetLineFromCharIndex(Form1.RTB.SelectionStart))
+                Form1.RTB.Select(Form1.RTB.GetFirstCharIndexFromLine(3), 5)
+                Click(Form1.chk_GotoDeclaration)
+                Assert.Equal(4, Form1.RTB.GetLineFromCharIndex(Form1.RTB.SelectionStart))
             End Sub)
     End Sub
 
@@ -155,6 +168,10 @@ Public Class EditorTests
     Public Sub ContextMenu_CutCopyPasteDelete()
         Run(Sub()
                 StartProgram("Pause 1" & vbLf & "Stop")
+                ' An empty clipboard pastes nothing.
+                Clipboard.Clear()
+                Form1.mnu_Paste.PerformClick()
+                Assert.Equal({"Pause 1", "Stop"}, Form1.RTB.Lines)
                 SelectLines(1)
                 Form1.mnu_Copy.PerformClick()
                 Assert.Equal("Stop", Clipboard.GetText())

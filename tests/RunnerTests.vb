@@ -71,6 +71,9 @@ Public Class RunnerTests
         Run(Sub()
                 StartProgram("MoveTolerance 0.5" & vbLf & "MoveTo 10 20" & vbLf & "MoveTo -- 30" & vbLf & "Slot 5 = 7")
                 Options(waitMotors:=True)
+                ' Motor 3, left alone, rests away from 0.
+                Slots.WriteSlot(3, 12)
+                Slots.WriteSlot(13, 12)
                 Form1.chk_Run.Checked = True
                 Assert.True(WaitUntil(Function() Slots.ReadSlot(1) = 10))
                 Pump(0.2)

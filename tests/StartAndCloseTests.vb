@@ -3,9 +3,10 @@ Public Class StartAndCloseTests
     <Fact>
     Public Sub Start_ShowsTitleSettingsConfigurationAndLastSequence()
         Run(Sub()
-                StartProgram("MoveTo 1 2" & vbLf & "Pause 1", "Zoom= 12")
+                StartProgram("MoveTo 1 2" & vbLf & "Pause 1", "Zoom= 12" & vbLf & "ConfigFileName= " & Path.Combine(StartFolder, "Gone.txt"))
                 Assert.Contains(" - V", Form1.Text)
                 Assert.Equal(12, Form1.tkbar_Zoom.Value)
+                ' A configuration file that is gone gives the one beside the program.
                 Assert.Equal(6, Motors.Length)
                 Assert.Equal(180, Motors(5).Angle_Max)
                 Assert.Equal(16, Motors(5).Slot_Position)
@@ -91,25 +92,37 @@ Public Class StartAndCloseTests
             End Sub)
     End Sub
 
+    ' The cobot stand-ins started from the test's folder; a copy run from elsewhere is not counted.
+    Private Function CobotsRunning() As Integer
+        Dim n As Integer = 0
+        For Each p As Process In Process.GetProcessesByName("Pribevel_Cobot")
+            Try
+                If p.MainModule.FileName = Path.Combine(StartFolder, "Pribevel_Cobot.exe") Then n += 1
+            Catch
+            End Try
+        Next
+        Return n
+    End Function
+
     <Fact>
     Public Sub OpenApps_StartsTheCobotStandIn_ThatRunsASequence_AndClosesIt()
         Run(Sub()
                 Try
                     StartProgram("MoveTolerance 0" & vbLf & "MoveTo 10 20" & vbLf & "SendCommand hello", "OpenApps= True")
-                    Assert.True(WaitUntil(Function() Process.GetProcessesByName("Pribevel_Cobot").Length = 1))
+                    Assert.True(WaitUntil(Function() CobotsRunning() = 1))
                     Form2.chk_WaitMotors.Checked = True
                     Assert.True(RunSequence(10))
                     Assert.Equal(10, Pribevel.Slots.ReadSlot(11))
                     Assert.Equal(20, Pribevel.Slots.ReadSlot(12))
                     CloseProgram()
-                    Assert.True(WaitUntil(Function() Process.GetProcessesByName("Pribevel_Cobot").Length = 0))
+                    Assert.True(WaitUntil(Function() CobotsRunning() = 0))
                     ' One that runs already is not started again, and is closed too.
                     Process.Start(Path.Combine(StartFolder, "Pribevel_Cobot.exe"))
                     StartProgram("Pause 1", Nothing)
                     Pump(0.5)
-                    Assert.Single(Process.GetProcessesByName("Pribevel_Cobot"))
+                    Assert.Equal(1, CobotsRunning())
                     CloseProgram()
-                    Assert.True(WaitUntil(Function() Process.GetProcessesByName("Pribevel_Cobot").Length = 0))
+                    Assert.True(WaitUntil(Function() CobotsRunning() = 0))
                 Finally
                     CloseProgram()
                     Form2.chk_OpenApps.Checked = False
