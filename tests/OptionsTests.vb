@@ -48,6 +48,7 @@ Public Class OptionsTests
     Public Sub TorqueLines_AreSentToTheCobot()
         Run(Sub()
                 StartProgram("Torque 70" & vbLf & "SafeTorque 20")
+                StringSlots.WriteString(2, "")
                 Assert.True(RunSequence())
                 Assert.Equal({"Torque 70", "SafeTorque 20"}, CobotCommands)
                 Form2.tkbar_HoldingTorque.Value = 35
