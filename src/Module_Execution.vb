@@ -153,9 +153,8 @@ Module Module_Execution
 #Region "Execute current line"
             Select Case sa(0).ToLower
                 Case "movetolerance"
-                    ' Needs an argument: sa(1) is read without a length check. The same holds for
-                    ' movetime and movespeed.
-                    EndMovingTolerance = Module_SaveLoad.Val_Single(sa(1))
+                    ' Without an argument the line is skipped, as are movetime and movespeed.
+                    If sa.Length = 2 Then EndMovingTolerance = Module_SaveLoad.Val_Single(sa(1))
                     ProgramCounter += 1
                     Exit While
 
@@ -199,6 +198,9 @@ Module Module_Execution
                             SendCommandWaiting = True
                             Pribevel_Strings.StringSlots.WriteString(SlotText_SendCommands, sa(1))
                         End If
+                    Else
+                        ' A sendcommand without an argument is skipped.
+                        ProgramCounter += 1
                     End If
                     Exit While
 
@@ -243,6 +245,8 @@ Module Module_Execution
                 Exit While
             End If
         End While
+        ' The handled commands leave the loop above, so the counter is restored here as well.
+        If DoNotChangeProgramCounter Then ProgramCounter = OldProgramCounter
 
     End Sub
     ''' <summary>
@@ -312,13 +316,13 @@ Module Module_Execution
         InterpolateToDestinations_SA = sa
         InterpolateToDestinations_TimeSec = InterpolateTimeSec
         InterpolateToDestinations_UnitsPerSec = InterpolateSpeedUnitsPerSec
+        ' Set before the thread starts, so the poller never sees the move as ended before it began.
+        InterpolateThreadWorking = True
         InterpolateToDestinations_Thread = New System.Threading.Thread(AddressOf InterpolateToDestinations)
         InterpolateToDestinations_Thread.Start()
     End Sub
 
     Private Sub InterpolateToDestinations()
-
-        InterpolateThreadWorking = True
 
         Dim TimeTotal As Double
         Dim StartPositions As Double()
@@ -375,8 +379,10 @@ Module Module_Execution
 
             ' Ending by FlagExecuting
             If Not Flag_ExecutionRunning AndAlso Not Flag_ExecutingSingleLine Then
-                InterpolateThreadWorking = False
+                ' The state is set before the flag is cleared, so the poller can not advance in
+                ' between.
                 ProgramStatus = ProgramStates.WaitingEndMoving
+                InterpolateThreadWorking = False
                 Exit Sub
             End If
         Loop
@@ -392,8 +398,8 @@ Module Module_Execution
         Loop
 
         Flag_ExecutingSingleLine = False
-        InterpolateThreadWorking = False
         ProgramStatus = ProgramStates.WaitingEndMoving
+        InterpolateThreadWorking = False
 
     End Sub
 
@@ -404,16 +410,20 @@ Module Module_Execution
         Dim LS As String = sa(0).ToLower
         Select Case LS
             Case "movetime"
-                InterpolateTime = Module_SaveLoad.Val_Double(sa(1))
-                ' MoveTime and MoveSpeed exclude each other: setting one zeroes the other. Setting
-                ' either to 0 makes moves direct again.
-                InterpolateSpeed = 0
+                If sa.Length = 2 Then
+                    InterpolateTime = Module_SaveLoad.Val_Double(sa(1))
+                    ' MoveTime and MoveSpeed exclude each other: setting one zeroes the other.
+                    ' Setting either to 0 makes moves direct again.
+                    InterpolateSpeed = 0
+                End If
                 ProgramCounter += 1
                 Return True
 
             Case "movespeed"
-                InterpolateSpeed = Module_SaveLoad.Val_Double(sa(1))
-                InterpolateTime = 0
+                If sa.Length = 2 Then
+                    InterpolateSpeed = Module_SaveLoad.Val_Double(sa(1))
+                    InterpolateTime = 0
+                End If
                 ProgramCounter += 1
                 Return True
 

@@ -21,19 +21,23 @@ Module Module_FillBars
         ' Calculate X ----------------------------------------------
         If value < 0 Then value = 0
         If value > 1 Then value = 1
-        x1 = CInt(value * pbox.Width)
+        x1 = CInt(value * maxX)
 
 
         ' Fill bar, ending with background color
         g = Graphics.FromImage(pbox.Image)
 
-        g.FillRectangle(New SolidBrush(c1), 0, 0, x1, y1)
-        g.FillRectangle(New SolidBrush(c2), x1, 0, maxX - x1, y1)
+        Using b1 As New SolidBrush(c1), b2 As New SolidBrush(c2)
+            g.FillRectangle(b1, 0, 0, x1, y1)
+            g.FillRectangle(b2, x1, 0, maxX - x1, y1)
+        End Using
 
         ' --- embedded text
         fnt = New Font("", y1 - 6, FontStyle.Bold, GraphicsUnit.Pixel)
         g.TextRenderingHint = Drawing.Text.TextRenderingHint.AntiAliasGridFit
         g.DrawString(text, fnt, Brushes.Black, 10, 0)
+        fnt.Dispose()
+        g.Dispose()
 
         ' The bitmap was drawn in place, which the PictureBox does not notice, so it is repainted
         ' explicitly.
@@ -55,7 +59,9 @@ Module Module_FillBars
 
             If .Image Is Nothing OrElse .Image.Width <> .ClientSize.Width OrElse .Image.Height <> .ClientSize.Height Then
                 ' 32 bits a pixel, since Mono does not show a 24-bit bitmap in a PictureBox.
+                Dim OldImage As Image = .Image
                 .Image = New Bitmap(.ClientRectangle.Width, .ClientRectangle.Height, Imaging.PixelFormat.Format32bppRgb)
+                If OldImage IsNot Nothing Then OldImage.Dispose()
             End If
         End With
 

@@ -467,8 +467,8 @@ Module Module_SaveLoad
         If dlg.ShowDialog = DialogResult.OK Then
             ' The lines are captured once, so the old file and the new file get identical text.
             RTB_Lines = Form1.RTB.Lines
-            ' When saving with Save As, ALWAYS overwrite the Original file
-            File.WriteAllLines(SequenceFileName, RTB_Lines, Encoding.Unicode)
+            ' When saving with Save As, ALWAYS overwrite the Original file, if there is one
+            If SequenceFileName <> "" Then File.WriteAllLines(SequenceFileName, RTB_Lines, Encoding.Unicode)
             ' Write New file
             SequenceFileName = dlg.FileName
             File.WriteAllLines(SequenceFileName, RTB_Lines, Encoding.Unicode)
@@ -503,8 +503,12 @@ Module Module_SaveLoad
         dlg.Filter = "All files (*.*)|*.*"
         dlg.DefaultExt = ".txt"
 
-        ' Set default pattern
-        SendKeys.Send("+{TAB}+{TAB}" & dlg.FileName & "{TAB}{TAB}")
+        ' Set default pattern. Braces make SendKeys type + ^ % ~ ( ) { } [ ] as they are.
+        ' Mono's SendKeys takes braces only around + ^ % ~ and throws on a lone ( or {, so
+        ' there the brackets are left out of the typed name.
+        Dim TypedName As String = dlg.FileName
+        If Not OperatingSystemIsWindows() Then TypedName = Regex.Replace(TypedName, "[(){}\[\]]", "")
+        SendKeys.Send("+{TAB}+{TAB}" & Regex.Replace(TypedName, "[+^%~(){}\[\]]", "{$0}") & "{TAB}{TAB}")
 
         ' Start editing the default pattern
         SendKeys.Send("{HOME}{END}")

@@ -467,7 +467,7 @@ Public Class SyntaxRichTextBox
 
         ' Letters, digits and underscore join words; spaces and all other characters count as
         ' boundaries.
-        If (position > 1) AndAlso IsLetterOrSpaceOrNumber(l(position - 1)) Then Return False
+        If (position > 0) AndAlso IsLetterOrSpaceOrNumber(l(position - 1)) Then Return False
         If (position + length < l.Length) AndAlso IsLetterOrSpaceOrNumber(l(position + length)) Then Return False
         Return True
     End Function
@@ -1698,8 +1698,8 @@ Public Class SyntaxRichTextBox
         PaintEventEnabled = False
         ColorSingleLine(Line)
         ' When the caret has moved to another line, for example after Enter, the line just left is
-        ' recoloured too, so it shows its final state.
-        If Line <> LastEditedLine Then
+        ' recoloured too, so it shows its final state. Line 0 has none before it.
+        If Line <> LastEditedLine And Line > 0 Then
             ColorSingleLine(Line - 1)
         End If
         PaintEventEnabled = True

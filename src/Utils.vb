@@ -91,7 +91,8 @@ Module Utils
     Friend Function KeyCodeToVirtualKey(ByVal k As Integer) As Short
         ' Codes above &HFFFF are sent as 0.
         If k > &HFFFF Then k = &H0
-        Return VkKeyScan(CShort(k))
+        ' The low two bytes as a Short; CShort would overflow from &H8000 up.
+        Return VkKeyScan(BitConverter.ToInt16(BitConverter.GetBytes(k), 0))
     End Function
 
     '''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''

@@ -15,13 +15,17 @@ Public Class EditorTests
     Public Sub LoadButton_LoadsTheChosenSequenceFromTheSequencesFolder()
         Run(Sub()
                 Directory.CreateDirectory(Path.Combine(SequencesFolder, "sub"))
-                File.WriteAllText(Path.Combine(SequencesFolder, "sub", "Other.seq"), "moveto 5" & vbLf & "Stop")
+                File.WriteAllText(Path.Combine(SequencesFolder, "sub", "Other {2}.seq"), "moveto 5" & vbLf & "Stop")
                 StartProgram("Pause 1")
-                AnswerNextDialog(Sub(f) ChooseFile(f, Path.Combine(SequencesFolder, "sub", "Other.seq")))
+                AnswerNextDialog(Sub(f) ChooseFile(f, Path.Combine(SequencesFolder, "sub", "Other {2}.seq")))
                 Click(Form1.chk_Load)
-                Assert.Equal("Other", Form1.gbox_Editor.Text)
+                Assert.Equal("Other {2}", Form1.gbox_Editor.Text)
                 Assert.Equal("MoveTo +00005 ------ ------ ------ ------ ------ ", Form1.RTB.Lines(0))
                 Assert.Equal("Stop", Form1.RTB.Lines(1))
+                ' Loading again types the loaded file's name, braces and all, into the dialog.
+                AnswerNextDialog(Sub(f) f.Close())
+                Click(Form1.chk_Load)
+                Assert.Equal("Other {2}", Form1.gbox_Editor.Text)
             End Sub)
     End Sub
 
@@ -38,6 +42,14 @@ Public Class EditorTests
                 Assert.Equal({"Pause 1", "Stop"}, File.ReadAllLines(Path.Combine(SequencesFolder, "Copy.seq")))
                 Assert.Equal({"Pause 1", "Stop"}, File.ReadAllLines(Path.Combine(SequencesFolder, "Test.seq")))
                 Assert.False(RTBTextChanged)
+                ' After a load that found no file, Save As writes the new file.
+                File.Delete(Path.Combine(SequencesFolder, "Copy.seq"))
+                File.Delete(Path.Combine(SequencesFolder, "Copy2.seq"))
+                AnswerNextDialog(Sub(f) f.Close())
+                Click(Form1.chk_Load)
+                AnswerNextDialog(Sub(f) ChooseFile(f, Path.Combine(SequencesFolder, "Copy2.seq")))
+                Click(Form1.chk_Save)
+                Assert.Equal({"Pause 1", "Stop"}, File.ReadAllLines(Path.Combine(SequencesFolder, "Copy2.seq")))
             End Sub)
     End Sub
 

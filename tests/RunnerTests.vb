@@ -104,7 +104,8 @@ Public Class RunnerTests
     <Fact>
     Public Sub MoveTime_InterpolatesTheDestinations()
         Run(Sub()
-                StartProgram("MoveTolerance 1000" & vbLf & "MoveTime 0.4" & vbLf & "MoveTo 40" & vbLf & "Stop")
+                ' Lines without their argument are skipped.
+                StartProgram("MoveTolerance 1000" & vbLf & "MoveTolerance" & vbLf & "MoveTime 0.4" & vbLf & "MoveTime" & vbLf & "MoveTo 40" & vbLf & "Stop")
                 Options()
                 Dim sw As Stopwatch = Stopwatch.StartNew()
                 Form1.chk_Run.Checked = True
@@ -113,6 +114,15 @@ Public Class RunnerTests
                 Assert.True(WaitUntil(Function() Not Form1.chk_Run.Checked))
                 Assert.Equal(40, Slots.ReadSlot(1))
                 Assert.InRange(sw.Elapsed.TotalSeconds, 0.4, 2)
+                ' The next line waits for the move, even when the arm is already there and the
+                ' runner looks again at once.
+                StartProgram("MoveTime 0.3" & vbLf & "MoveTo 0" & vbLf & "Slot 5 = 1")
+                Options()
+                Form1.chk_Run.Checked = True
+                For i As Integer = 1 To 4 : ExecProgram() : Next
+                Assert.Equal(0, Slots.ReadSlot(5))
+                Assert.True(WaitUntil(Function() Not Form1.chk_Run.Checked))
+                Assert.Equal(1, Slots.ReadSlot(5))
             End Sub)
     End Sub
 
@@ -135,7 +145,8 @@ Public Class RunnerTests
     <Fact>
     Public Sub SendCommand_WritesItsTextAndWaitsUntilTheReceiverEmptiesIt()
         Run(Sub()
-                StartProgram("SendCommand hello  world" & vbLf & "Slot 5 = 1")
+                ' A SendCommand without its text is skipped.
+                StartProgram("SendCommand hello  world" & vbLf & "SendCommand" & vbLf & "Slot 5 = 1")
                 Options()
                 Form1.chk_Run.Checked = True
                 Assert.True(WaitUntil(Function() Pribevel_Strings.StringSlots.ReadString(1) = "hello world"))
