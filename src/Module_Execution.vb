@@ -240,12 +240,10 @@ Module Module_Execution
 
             ' Yields 1 ms per skipped line.
             Threading.Thread.Sleep(1)
-            If DoNotChangeProgramCounter Then
-                ProgramCounter = OldProgramCounter
-                Exit While
-            End If
+            If DoNotChangeProgramCounter Then Exit While
         End While
-        ' The handled commands leave the loop above, so the counter is restored here as well.
+        ' Every way out of the loop, handled commands included, comes here, so the counter is
+        ' restored once.
         If DoNotChangeProgramCounter Then ProgramCounter = OldProgramCounter
 
     End Sub
