@@ -125,8 +125,7 @@ Public Class SyntaxRichTextBox
         j = charindex - Me.GetFirstCharIndexFromLine(line)
 
         For i As Integer = 0 To j - 1
-            If Module_RichTextBox.RTB_Lines(line) _
-                             (i) = ChrW(9) Then
+            If Module_RichTextBox.RTB_Lines(line)(i) = ControlChars.Tab Then
                 num += (4 - num Mod 4)
             Else
                 num += 1
@@ -492,7 +491,7 @@ Public Class SyntaxRichTextBox
             ' An index is inside quotes when an odd number of double quotes precede it; an index
             ' at or past the end never is.
             For i As Integer = 0 To index - 1
-                If text(i) = ChrW(&H22) Then InsideQuotes = Not InsideQuotes
+                If text(i) = ControlChars.Quote Then InsideQuotes = Not InsideQuotes
             Next
         End If
     End Function
@@ -988,7 +987,7 @@ Public Class SyntaxRichTextBox
         ' Ottiene il CAPO
         For Pos As Integer = 0 To s.Length - 1
             charSouce = s.Substring(Pos, 1)
-            If charSouce = ChrW(9) Then
+            If charSouce = vbTab Then
                 n += 1
             Else
                 Exit For
@@ -1005,7 +1004,7 @@ Public Class SyntaxRichTextBox
         ' Ottiene il CAPO
         For Pos As Integer = 0 To s.Length - 1
             charSouce = s.Substring(Pos, 1)
-            If charSouce = ChrW(9) Then
+            If charSouce = vbTab Then
                 n += 1
             ElseIf charSouce = " " Then
                 ' Negative, so that IndentSelectedLines leaves the line as it is.
@@ -1154,7 +1153,7 @@ Public Class SyntaxRichTextBox
         ' Ottiene l'indentazione 1a parte : CAPO
         For Pos As Integer = 0 To s.Length - 1
             charSouce = s.Substring(Pos, 1)
-            If charSouce = ChrW(9) Then
+            If charSouce = vbTab Then
                 n += 1
             ElseIf charSouce = " " Then
                 n += 1
@@ -1527,10 +1526,10 @@ Public Class SyntaxRichTextBox
         ' runs to the next one. In "ab cd" at index 4 this gives start 3 and length 2; on a
         ' delimiter the length is 0.
         For i = selectionIndex To 1 Step -1
-            If InStr(" " & ChrW(13) & ChrW(10) & ChrW(9), text(i - 1)) > 0 Then Exit For
+            If InStr(" " & vbCr & vbLf & vbTab, text(i - 1)) > 0 Then Exit For
         Next        ' seleziona lo spazio all'inizio e alla fine del cursore 
         For e = selectionIndex To text.Length - 1
-            If InStr(" " & ChrW(13) & ChrW(10) & ChrW(9), text(e)) > 0 Then Exit For
+            If InStr(" " & vbCr & vbLf & vbTab, text(e)) > 0 Then Exit For
         Next
         start = i
         lenght = e - i
@@ -1541,10 +1540,10 @@ Public Class SyntaxRichTextBox
         For i = selectionIndex To 1 Step -1
             ' Adds the double quote and ;:,/\|() as delimiters; "+", "-" and "." are not, so a
             ' signed value like "+00012" is taken whole.
-            If InStr(" " & ChrW(34) & ";:,/\|()" & ChrW(13) & ChrW(10) & ChrW(9), text(i - 1)) > 0 Then Exit For
+            If InStr(" "";:,/\|()" & vbCr & vbLf & vbTab, text(i - 1)) > 0 Then Exit For
         Next        ' seleziona lo spazio all'inizio e alla fine del cursore 
         For e = selectionIndex To text.Length - 1
-            If InStr(" " & ChrW(34) & ";:,/\|()" & ChrW(13) & ChrW(10) & ChrW(9), text(e)) > 0 Then Exit For
+            If InStr(" "";:,/\|()" & vbCr & vbLf & vbTab, text(e)) > 0 Then Exit For
         Next
         start = i
         lenght = e - i
