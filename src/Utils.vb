@@ -97,9 +97,9 @@ Module Utils
 
     '''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
     Friend Sub WaitMouseOff()
-        ' Virtual keys 1, 2 and 4 are the left, right and middle mouse buttons. This blocks the
-        ' calling thread, polling every millisecond, until all three are released.
-        While KeyPressedNow(1) Or KeyPressedNow(4) Or KeyPressedNow(2)
+        ' This blocks the calling thread, polling every millisecond, until all three mouse
+        ' buttons are released.
+        While KeyPressedNow(Keys.LButton) Or KeyPressedNow(Keys.MButton) Or KeyPressedNow(Keys.RButton)
             Thread.Sleep(1)
         End While
     End Sub
