@@ -405,8 +405,7 @@ Module Module_Execution
     ''' Returns True when the token was handled; every handled command also advances the counter.
     ''' </summary>
     Friend Function ExecSpeedCommands(ByVal sa As String()) As Boolean
-        Dim LS As String = sa(0).ToLower
-        Select Case LS
+        Select Case sa(0).ToLower
             Case "movetime"
                 If sa.Length = 2 Then
                     InterpolateTime = Module_SaveLoad.Val_Double(sa(1))
@@ -444,7 +443,6 @@ Module Module_Execution
 
             Case "acceleration"
                 If sa.Length = 2 Then
-                    Dim ii As Integer = Module_SaveLoad.Val_Int(sa(1))
                     Form2.tkbar_Accel.Value = Module_SaveLoad.Val_Int(sa(1))
                 End If
                 ProgramCounter += 1
@@ -452,7 +450,6 @@ Module Module_Execution
 
             Case "speed"
                 If sa.Length = 2 Then
-                    Dim ii As Integer = Module_SaveLoad.Val_Int(sa(1))
                     Form2.tkbar_Speed.Value = Module_SaveLoad.Val_Int(sa(1))
                 End If
                 ProgramCounter += 1

@@ -61,13 +61,11 @@ Module Module_SaveLoad
 
 
     Public Function FileExists(ByVal fileName As String) As Boolean
-        Dim result As Boolean = My.Computer.FileSystem.FileExists(fileName)
-        Return result
+        Return My.Computer.FileSystem.FileExists(fileName)
     End Function
 
 
     Public Function FolderExists(ByVal FolderName As String) As Boolean
-        Dim result As Boolean
         ' Empty and one-character names are rejected before any file system call.
         If FolderName.Length < 2 Then Return False
         If OperatingSystemIsWindows Then
@@ -79,8 +77,7 @@ Module Module_SaveLoad
             End Select
         End If
 
-        result = My.Computer.FileSystem.DirectoryExists(FolderName)
-        Return result
+        Return My.Computer.FileSystem.DirectoryExists(FolderName)
     End Function
 
 #End Region
