@@ -12,11 +12,11 @@ Module OpenCloseApps
         FindThereminicApps()
         For Each key As String In OpenedProcessesList.Keys
             If AppIsRunning(key) Then Continue For
-            Dim iv As New Process
-            iv.StartInfo.WorkingDirectory = Application.StartupPath
-            iv.StartInfo.FileName = key
-            iv.StartInfo.UseShellExecute = False
-            iv.Start()
+            Dim NewProcess As New Process
+            NewProcess.StartInfo.WorkingDirectory = Application.StartupPath
+            NewProcess.StartInfo.FileName = key
+            NewProcess.StartInfo.UseShellExecute = False
+            NewProcess.Start()
         Next
     End Sub
     Friend Sub ClearTheOpenedProcessesList()

@@ -466,11 +466,11 @@ Public Class SyntaxRichTextBox
 
         ' Letters, digits and underscore join words; spaces and all other characters count as
         ' boundaries.
-        If (position > 0) AndAlso IsLetterOrSpaceOrNumber(l(position - 1)) Then Return False
-        If (position + length < l.Length) AndAlso IsLetterOrSpaceOrNumber(l(position + length)) Then Return False
+        If (position > 0) AndAlso IsLetterOrUnderscoreOrNumber(l(position - 1)) Then Return False
+        If (position + length < l.Length) AndAlso IsLetterOrUnderscoreOrNumber(l(position + length)) Then Return False
         Return True
     End Function
-    Private Function IsLetterOrSpaceOrNumber(ByVal c As Char) As Boolean
+    Private Function IsLetterOrUnderscoreOrNumber(ByVal c As Char) As Boolean
         Select Case c
             Case "a"c To "z"c, "A"c To "Z"c
             Case "0"c To "9"c

@@ -237,21 +237,21 @@ Module Utils
     Friend Sub LocateHelpFile()
 
         ' Open the dialog form
-        Dim SFD As New OpenFileDialog()
+        Dim OFD As New OpenFileDialog()
         ' This preselects the name of the current help file.
-        SFD.FileName = Path.GetFileName(HelpFile_PathAndName)
-        SFD.DefaultExt = ".pdf"
-        SFD.ShowHelp = True
-        SFD.AutoUpgradeEnabled = True
-        SFD.Title = "Select help file"
-        SFD.ValidateNames = False
-        SFD.Multiselect = True
-        SFD.Filter = "All files (*.*)|*.*"
+        OFD.FileName = Path.GetFileName(HelpFile_PathAndName)
+        OFD.DefaultExt = ".pdf"
+        OFD.ShowHelp = True
+        OFD.AutoUpgradeEnabled = True
+        OFD.Title = "Select help file"
+        OFD.ValidateNames = False
+        OFD.Multiselect = True
+        OFD.Filter = "All files (*.*)|*.*"
 
         ' if ok read the file name
-        If SFD.ShowDialog() = DialogResult.OK Then
+        If OFD.ShowDialog() = DialogResult.OK Then
             ' With Multiselect on, FileName holds only the first selected file.
-            HelpFile_PathAndName = SFD.FileName
+            HelpFile_PathAndName = OFD.FileName
 
             ' Open the Help file
             TryToOpenFile(HelpFile_PathAndName)
