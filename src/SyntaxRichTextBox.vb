@@ -169,8 +169,6 @@ Public Class SyntaxRichTextBox
         Form1.RTB.PaintEventEnabled = False
         Form1.RTB.Visible = True
 
-        Dim MyChrono As New Stopwatch() : MyChrono.Start()
-
         Module_RichTextBox.RTB_Lines = Me.Lines
         SaveSelectionAndScroll(sd)
         For i = 0 To RTB_Lines.Length - 1
